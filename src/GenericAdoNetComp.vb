@@ -16,7 +16,7 @@ Public Class GenericAdoNetComp
     Public Function GetConnection(ByVal connType As Integer, ByVal connString As String) As IDbConnection
         Select Case connType
             Case 1 ' For OleDb
-                idbConn = New System.Data.OleDb.OleDbConnection(connString)
+                idbConn = New OleDb.OleDbConnection(connString)
             Case 2 ' For SqlConnection
                 idbConn = New System.Data.SqlClient.SqlConnection(connString)
             Case 3 ' For ODBC

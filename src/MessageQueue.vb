@@ -87,7 +87,7 @@ Public Class MessageQueue
 			Dim tmplong As Double
 			Dim myline As String
 			Dim tmpreset As Double
-			If APRSlib2.APRSPacketLatDouble = 0 And (tmplat = APRSlib2.APRSPacketLongDouble) = 0 Then
+			If APRSlib2.APRSPacketLatDouble = 0 And APRSlib2.APRSPacketLongDouble = 0 Then
 				If Len(APRSlib2.APRSPacketFailure) > 0 Then
 					Return inputline & "GPRMC" & APRSlib2.APRSPacketFailure
 				Else
@@ -95,7 +95,7 @@ Public Class MessageQueue
 				End If
 			Else
 				myline = "$GPRMC,"
-				myline = myline & Format(APRSlib2.APRSPacketDateTime, "hhmmss") & ".000,A,"
+				myline = myline & Format(APRSlib2.APRSPacketDateTime, "HHmmss") & ".000,A,"
 				tmplat = APRSlib2.APRSPacketLatDouble
 				If tmplat < 0 Then
 					Latdirection = "S"
@@ -455,7 +455,7 @@ Public Class MessageQueue
             fpspread = fpPositions.ActiveSheet
             For rowc = 0 To fpspread.RowCount - 1
                 myline = myline & fpspread.Cells(rowc, 0).Text & ">APRS:$GPRMC,"
-                myline = myline & Format(CDate(fpspread.Cells(rowc, 6).Text), "hhmmss") & ".000,A,"
+                myline = myline & Format(CDate(fpspread.Cells(rowc, 6).Text), "HHmmss") & ".000,A,"
                 tmplat = CDbl(fpspread.Cells(rowc, 1).Text)
                 If tmplat < 0 Then
                     Latdirection = "S"

@@ -306,7 +306,7 @@ Public Class frmMain
             End SyncLock
             line = ""
         End While
-        UpdateStatus("Disconnected - " & fpspreadconnections.ActiveSheet.Cells(row, connections.LocalPort).Text())
+        Invoke(New StatusInvoker(AddressOf UpdateStatus), "Disconnected - " & fpspreadconnections.ActiveSheet.Cells(row, connections.LocalPort).Text())
         SyncLock lckMCol
             mcolClients.Remove(linetoprocess)
             ConnectionText(GetIndexfromStreamID(linetoprocess)) = "NULL"
@@ -1057,6 +1057,7 @@ Public Class frmMain
         Return False
     End Function
     Private Overloads Function LoggingWorking()
+        If Not System.IO.Directory.Exists(ExportDirectory) Then Return False
         Dim Files As String() = System.IO.Directory.GetFiles(ExportDirectory, "*.XML")
         If (Files.Length > 5) Then
             Return False
