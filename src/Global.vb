@@ -50,21 +50,12 @@ Public Module APRSLines
     ''' </summary>
     Public Function GeneratePositionLine(ByVal Callsign As String, ByVal Dest As String, ByVal Lat As Double, ByVal Lon As Double,
         ByVal Speed As Double, ByVal Heading As Double, ByVal Altitude As Double, ByVal Driver As String) As String
-        Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
         Dim myline As String
-        Dim alt As Long
 
         myline = Callsign & ">" & Dest & ":!"
         myline = myline & DegreesMinutes(Math.Abs(Lat), "00") & IIf(Lat < 0, "S", "N") & "/"
         myline = myline & DegreesMinutes(Math.Abs(Lon), "000") & IIf(Lon < 0, "W", "E") & ">"
-        myline = myline & Math.Min(Math.Max(Math.Round(Heading, MidpointRounding.AwayFromZero), 0), 999).ToString("000", inv)
-        myline = myline & "/" & Math.Min(Math.Max(Math.Round(Speed, MidpointRounding.AwayFromZero), 0), 999).ToString("000", inv)
-        alt = CLng(Math.Min(Math.Max(Math.Round(Altitude, MidpointRounding.AwayFromZero), -99999), 999999))
-        If alt < 0 Then
-            myline = myline & "/A=-" & Math.Abs(alt).ToString("00000", inv)
-        Else
-            myline = myline & "/A=" & alt.ToString("000000", inv)
-        End If
+        myline = myline & Format(Heading, "000") & "/" & Format(Speed, "000") & "/A=" & Format(Altitude, "000000")
         If Len(Driver) > 0 Then
             myline = myline & " " & Driver
         End If

@@ -39,16 +39,9 @@ Namespace FarPoint.Win.Spread
         End Sub
     End Class
 
+    ' Only named as a parameter type by iServ.
     Public Class CellClickEventArgs
         Inherits EventArgs
-
-        Public ReadOnly Property Row As Integer
-        Public ReadOnly Property Column As Integer
-
-        Public Sub New(row As Integer, column As Integer)
-            Me.Row = row
-            Me.Column = column
-        End Sub
     End Class
 
     ' One cell of a sheet (0-based); Text reads and writes the sheet.
