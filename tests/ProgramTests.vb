@@ -129,14 +129,20 @@ Public Class ProgramTests
     End Sub
 
     <Fact> Public Sub ClosingStopsTheServersAndClosesTheConnections()
+        Dim r As Integer
         Using c As New LineClient(5001)
-            RunningProgram.WaitUntil(Function() CType(P.Field("mcolClients"), Hashtable).Count > 0)
+            c.Send("VAN4>APRS:>here" & vbCr)
+            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN4") >= 0)
+            r = RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN4")
             P.Run("frmMain_Closing", F, New ComponentModel.CancelEventArgs)
             RunningProgram.WaitUntil(Function() c.Closed)
             Assert.False(Listening(5001) Or Listening(8001))
         End Using
-        ' open again, as a new start would
+        ' open again, with the empty row a new start would have
         GetType(frmMain).GetField("WeAreClosing", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(F, 0)
+        For c As Integer = 0 To 9
+            F.fpspreadconnections.ActiveSheet.Cells(r, c).Text = ""
+        Next
         P.UIDo(Sub()
                    F.frmServerLocal.PerformClick()
                    F.frmServerRemote.PerformClick()

@@ -72,14 +72,14 @@ Public Class TrafficTests
             RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpPositions, 0, "VAN4") >= 0)
             Dim r As Integer = RunningProgram.FindRow(F.fpPositions, 0, "VAN4")
             Dim rows As Integer = F.fpPositions.ActiveSheet.RowCount
-            Assert.NotNull(P.ExportFile("<Position>", "<Vehicle>4</Vehicle>", "<Speed>12</Speed>", "<Heading>270</Heading>"))
+            RunningProgram.WaitUntil(Function() P.ExportFile("<Position>", "<Vehicle>4</Vehicle>", "<Speed>12</Speed>", "<Heading>270</Heading>") IsNot Nothing)
             c.Send("VAN4>APRS:!3330.00S/15115.00E>090/010/A=000100" & vbCr)
             With F.fpPositions.ActiveSheet
                 RunningProgram.WaitUntil(Function() .Cells(r, 1).Text = Format(-33.5))
                 Assert.Equal(rows, .RowCount)
                 Assert.Equal({"VAN4", "-33.5", "151.25", "100", "10", "90"}, Enumerable.Range(0, 6).Select(Function(i) .Cells(r, i).Text))
             End With
-            Assert.NotNull(P.ExportFile("<Vehicle>4</Vehicle>", "<Lat>-33.5</Lat>", "<Lon>151.25</Lon>", "<Altitude>100</Altitude>"))
+            RunningProgram.WaitUntil(Function() P.ExportFile("<Vehicle>4</Vehicle>", "<Lat>-33.5</Lat>", "<Lon>151.25</Lon>", "<Altitude>100</Altitude>") IsNot Nothing)
         End Using
     End Sub
 
@@ -147,11 +147,14 @@ Public Class TrafficTests
     End Sub
 
     <Fact> Public Sub AckRowsLeaveAfterOneSendOthersStayAndDeleteRemovesARow()
-        P.UIDo(Sub()
-                   P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "once", CStr(0)), "", 0, "ACK", 5, 0)
-                   P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "until acked", CStr(0)), "", 0, "", 60, 0)
-               End Sub)
         Using dispatch As New LineClient(5001)
+            dispatch.Send("VAN5>APRS:>here" & vbCr)
+            RunningProgram.WaitUntil(Function() Row(User, "VAN5") >= 0)
+            P.UIDo(Sub()
+                       P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "once", CStr(0)), "", 0, "ACK", 5, 0)
+                       P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "until acked", CStr(0)), "", 0, "", 60, 0)
+                   End Sub)
+            dispatch.WaitFor("once" & vbCrLf)
             dispatch.WaitFor("until acked")
             RunningProgram.WaitUntil(Function() Not P.QueueRows().Any(Function(q) q(3).EndsWith("once")))
             Dim rows = P.QueueRows()
