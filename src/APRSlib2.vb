@@ -310,8 +310,8 @@ Public Class APRSlib2
         Return False
     End Function
 
-    ' Reads a position payload into the position results; on failure they stay
-    ' cleared and APRSPacketFailure says why.
+    ' Reads a position payload into the position results (cleared by aprs_decode); on
+    ' failure they stay cleared and APRSPacketFailure says why.
     Private Sub DecodePosition(ByVal payload As String)
         Dim ok As Boolean
         Dim lat, lon, speed, course, altitude As Double
@@ -320,7 +320,7 @@ Public Class APRSlib2
 
         If Left(payload, 6) = "$GPRMC" Then
             ok = ReadGPRMC(payload, lat, lon, speed, course, posTime, why)
-        ElseIf Len(payload) > 0 And InStr("!=/@", Left(payload, 1)) > 0 Then
+        ElseIf IsPositionPayload(payload) Then
             ok = ReadPlainPosition(payload, lat, lon, speed, course, altitude, why)
             posTime = DateTime.SpecifyKind(DateTime.UtcNow, DateTimeKind.Unspecified)
         Else
@@ -335,15 +335,7 @@ Public Class APRSlib2
             mCourse = course
             mAltitude = altitude
             mDateTime = posTime
-            mFailure = ""
         Else
-            mPositionGood = False
-            mLat = 0
-            mLong = 0
-            mSpeed = 0
-            mCourse = 0
-            mAltitude = 0
-            mDateTime = Nothing
             mFailure = why
         End If
     End Sub
@@ -391,30 +383,14 @@ Public Class APRSlib2
             Return False
         End If
         ' latitude / longitude
-        If Not ReadDegreesMinutes(fields(3), 0, 90, lat) Then
+        If Not ReadCoordinate(fields(3), fields(4), 0, 90, "N", "S", lat) Then
             why = "bad latitude"
             Return False
         End If
-        Select Case UCase(fields(4))
-            Case "N"
-            Case "S"
-                lat = -lat
-            Case Else
-                why = "bad latitude"
-                Return False
-        End Select
-        If Not ReadDegreesMinutes(fields(5), 0, 180, lon) Then
+        If Not ReadCoordinate(fields(5), fields(6), 0, 180, "E", "W", lon) Then
             why = "bad longitude"
             Return False
         End If
-        Select Case UCase(fields(6))
-            Case "E"
-            Case "W"
-                lon = -lon
-            Case Else
-                why = "bad longitude"
-                Return False
-        End Select
         ' speed (knots) and course, empty means 0
         speed = 0
         If Len(fields(7)) > 0 Then
@@ -466,30 +442,14 @@ Public Class APRSlib2
             why = "too short"
             Return False
         End If
-        If Not ReadDegreesMinutes(Mid(body, 1, 7), 4, 90, lat) Then
+        If Not ReadCoordinate(Mid(body, 1, 7), Mid(body, 8, 1), 4, 90, "N", "S", lat) Then
             why = "bad latitude"
             Return False
         End If
-        Select Case UCase(Mid(body, 8, 1))
-            Case "N"
-            Case "S"
-                lat = -lat
-            Case Else
-                why = "bad latitude"
-                Return False
-        End Select
-        If Not ReadDegreesMinutes(Mid(body, 10, 8), 5, 180, lon) Then
+        If Not ReadCoordinate(Mid(body, 10, 8), Mid(body, 18, 1), 5, 180, "E", "W", lon) Then
             why = "bad longitude"
             Return False
         End If
-        Select Case UCase(Mid(body, 18, 1))
-            Case "E"
-            Case "W"
-                lon = -lon
-            Case Else
-                why = "bad longitude"
-                Return False
-        End Select
 
         comment = Mid(body, 20)
         speed = 0
@@ -511,10 +471,10 @@ Public Class APRSlib2
         Return True
     End Function
 
-    ' ddmm.mm / dddmm.mmm into decimal degrees. intDigits is the exact number of
-    ' digits before the point (0 = any, at least 3).
-    Private Shared Function ReadDegreesMinutes(ByVal value As String, ByVal intDigits As Integer,
-        ByVal maxDegrees As Integer, ByRef result As Double) As Boolean
+    ' ddmm.mm / dddmm.mmm and its hemisphere letter into decimal degrees, negative for the
+    ' negative letter. intDigits is the exact number of digits before the point (0 = any, at least 3).
+    Private Shared Function ReadCoordinate(ByVal value As String, ByVal hemisphere As String, ByVal intDigits As Integer,
+        ByVal maxDegrees As Integer, ByVal positive As String, ByVal negative As String, ByRef result As Double) As Boolean
         Dim dot As Integer
         Dim intPart As String
         Dim degrees As Integer
@@ -540,6 +500,14 @@ Public Class APRSlib2
             result = 0
             Return False
         End If
+        Select Case UCase(hemisphere)
+            Case positive
+            Case negative
+                result = -result
+            Case Else
+                result = 0
+                Return False
+        End Select
         Return True
     End Function
 
