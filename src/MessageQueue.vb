@@ -455,7 +455,7 @@ Public Class MessageQueue
             fpspread = fpPositions.ActiveSheet
             For rowc = 0 To fpspread.RowCount - 1
                 myline = myline & fpspread.Cells(rowc, 0).Text & ">APRS:$GPRMC,"
-                myline = myline & Format(CDate(fpspread.Cells(rowc, 6).Text), "HHmmss") & ".000,A,"
+                myline = myline & Format(CDate(fpspread.Cells(rowc, 6).Text).ToUniversalTime(), "HHmmss") & ".000,A,"
                 tmplat = CDbl(fpspread.Cells(rowc, 1).Text)
                 If tmplat < 0 Then
                     Latdirection = "S"
@@ -484,7 +484,7 @@ Public Class MessageQueue
                 myline = myline & "," & LongDirection
                 myline = myline & "," & Format(fpspread.Cells(rowc, 4).Text, "")
                 myline = myline & "," & Format(fpspread.Cells(rowc, 5).Text, "")
-                myline = myline & "," & Format(CDate(fpspread.Cells(rowc, 6).Text), "ddMMyy") & ",,"
+                myline = myline & "," & Format(CDate(fpspread.Cells(rowc, 6).Text).ToUniversalTime(), "ddMMyy") & ",,"
                 myline = myline & CStr(Chr(13)) & CStr(Chr(10))
             Next
             fpspread = Nothing
@@ -536,6 +536,7 @@ Public Class MessageQueue
 			xmlX = Nothing
             Rename(txtdirectory & PositionID & ".XOT", txtdirectory & PositionID & ".XML")
         Catch ex As Exception
+            If Not xmlX Is Nothing Then xmlX.Close()
             MsgBox("Get Latest Positions " + ex.Message)
             LogPositionsasXML = False
             Exit Function
@@ -593,6 +594,7 @@ Public Class MessageQueue
             Rename(txtdirectory & PositionID & ".XOT", txtdirectory & PositionID & ".XML")
             LogMessageToXML = True
         Catch ex As Exception
+            If Not xmlX Is Nothing Then xmlX.Close()
             MsgBox("Log Positions " + ex.Message)
             LogMessageToXML = False
             Exit Function
@@ -632,6 +634,7 @@ Public Class MessageQueue
             Rename(txtdirectory & MessageID & ".XOT", txtdirectory & MessageID & ".XML")
             LogUpdateJobAsXML = True
         Catch ex As Exception
+            If Not xmlX Is Nothing Then xmlX.Close()
             MsgBox("Log Job " + ex.Message)
             LogUpdateJobAsXML = False
             Exit Function

@@ -512,7 +512,7 @@ Public Class frmMain
             If Mid(Data, 1, 5) = "#MSG," Then
                 Data = Mid(Data, 6)
             End If
-            If Data.Length > 180 Then
+            If Data.Length > 180 And InStr(7, Data, ">") > 0 Then
                 Data = Mid(Data, InStr(7, Data, ">") - 6)
             End If
             If Data.Length <= 10 Then Exit Sub
@@ -693,7 +693,7 @@ Public Class frmMain
             Exit Sub
         End If
         MessageQueue.ProcessLine(Data.ToString, 0)
-        If Data.IndexOf(">") > 1 And Not Data.Substring(Data.IndexOf(":") + 3, 1) = " " Then
+        If Data.IndexOf(">") > 1 And Not Mid(Data, Data.IndexOf(":") + 4, 1) = " " Then
             NetCallsign = (Mid(Data, 1, Data.IndexOf(">")))
         End If
 
@@ -1195,7 +1195,7 @@ Public Class frmMain
                 Dim httpVersion = line.Substring(index, 8)
                 Dim ClientRequest As String = line.Substring(0, index - 1)
                 Dim ClientRequestCommand As String
-                ClientRequest.Replace("\\", "/")
+                ClientRequest = ClientRequest.Replace("\\", "/")
 
                 ' If the Web server receives a request for a directory, the 
                 ' default Web page for that directory is read and returned to 
@@ -1494,7 +1494,7 @@ Public Class frmMain
             End Try
             populateVehicles()
         Else
-            If UCase(InputBox("Please enter Password")) = "PASSWORD" Then
+            If UCase(InputBox("Please enter Password")) = UCase(GetSetting("iServ", "Update", "Password", "PASSWORD")) Then
                 mnuUpdateVehicle.Checked = True
             End If
 
@@ -1532,7 +1532,7 @@ Public Class frmMain
 
             populateCallsignTranslation()
         Else
-            If UCase(InputBox("Please enter Password")) = "PASSWORD" Then
+            If UCase(InputBox("Please enter Password")) = UCase(GetSetting("iServ", "Update", "Password", "PASSWORD")) Then
                 mnuUpdateHardware.Checked = True
             End If
 
@@ -1570,7 +1570,7 @@ Public Class frmMain
 
             populateUsers()
         Else
-            If UCase(InputBox("Please enter Password")) = "PASSWORD" Then
+            If UCase(InputBox("Please enter Password")) = UCase(GetSetting("iServ", "Update", "Password", "PASSWORD")) Then
                 mnuUpdateDriver.Checked = True
             End If
 
