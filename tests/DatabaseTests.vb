@@ -31,9 +31,29 @@ Public Class DatabaseTests
         End Try
     End Sub
 
-    <Fact> Public Sub UpdateVehicleDetailsWritesAnEditOnTheSecondClick()
-        ' behind the password: the first click's prompt has been answered
-        P.UIDo(Sub() F.mnuUpdateVehicle.Checked = True)
+    ' Clicks Update > Vehicle Details and answers its password prompt; returns whether editing is on.
+    Private Function AnswerPassword(ByVal answer As String) As Boolean
+        Dim prompt = Function() P.UI(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Controls.OfType(Of Label).Any(Function(l) l.Text = "Please enter Password")))
+        F.BeginInvoke(New Action(Sub() F.mnuUpdateVehicle.PerformClick()))
+        RunningProgram.WaitUntil(Function() prompt() IsNot Nothing)
+        Dim box As Form = prompt()
+        P.UIDo(Sub()
+                   box.Controls.OfType(Of TextBox).Single().Text = answer
+                   box.AcceptButton.PerformClick()
+               End Sub)
+        RunningProgram.WaitUntil(Function() prompt() Is Nothing)
+        Return P.UI(Function() F.mnuUpdateVehicle.Checked)
+    End Function
+
+    <Fact> Public Sub UpdateVehicleDetailsAsksTheSetPasswordAndWritesAnEditOnTheSecondClick()
+        Dim old As String = GetSetting("iServ", "Update", "Password", Nothing)
+        SaveSetting("iServ", "Update", "Password", "Depot7")
+        Try
+            Assert.False(AnswerPassword("password"))
+            Assert.True(AnswerPassword("depot7"))
+        Finally
+            If old Is Nothing Then DeleteSetting("iServ", "Update", "Password") Else SaveSetting("iServ", "Update", "Password", old)
+        End Try
         Dim r As Integer = RunningProgram.FindRow(F.dgdVehicles, 2, "VAN6")
         F.dgdVehicles.ActiveSheet.Cells(r, 3).Text = "NEW123"
         P.UIDo(Sub() F.mnuUpdateVehicle.PerformClick())

@@ -93,6 +93,13 @@ Public Class ProgramTests
             RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, 6, "IMSG") >= 0)
             P.Run("CheckStatus")
             Assert.Equal("iServ by Contoso Labs", P.UI(Function() F.NotifyIcon1.Text))
+            Directory.Move(P.ExportDirectory, P.ExportDirectory & ".away")
+            Try
+                P.Run("CheckStatus")
+                Assert.Equal("iServ Errors" & vbCrLf & "XML Data Import not running" & vbCrLf, P.UI(Function() F.NotifyIcon1.Text))
+            Finally
+                Directory.Move(P.ExportDirectory & ".away", P.ExportDirectory)
+            End Try
             For i As Integer = 1 To 6
                 File.WriteAllText(Path.Combine(P.ExportDirectory, "waiting" & i & ".XML"), "<Position/>")
             Next

@@ -36,9 +36,11 @@ Public Class TrafficTests
         Dim line As String = "VAN6>APRS:!3330.00S/15115.00E>090/010"
         Dim stream As String
         Using a As New LineClient(5001), b As New LineClient(5001)
-            a.WaitFor("VAN5>APRS:$GPRMC,")
-            a.Send(line & vbCr)
-            b.WaitFor(line & vbCrLf)
+            ' the fix's own UTC time, on the 24-hour clock
+            a.WaitFor("VAN5>APRS:$GPRMC,153012.000,A,3330.000,S,15115.000,E,10,90,161226,,")
+            ' a line ending in ':' is relayed like any other, and so are the lines after it
+            a.Send("VAN6>APRS:" & vbCr & line & vbCr)
+            b.WaitFor("VAN6>APRS:" & vbCrLf & line & vbCrLf)
             RunningProgram.WaitUntil(Function() Row(User, "VAN6") >= 0)
             Dim r As Integer = Row(User, "VAN6")
             Assert.Equal("5001", Cell(r, 0))
@@ -51,7 +53,8 @@ Public Class TrafficTests
 
     <Fact> Public Sub UnitLinesAreTranslatedProcessedAndRelayedAndAnOlderSessionIsClosed()
         Using dispatch As New LineClient(5001), unit As New LineClient(8001)
-            ' 006BBC is VAN3 in the Callsigns table; VAN3's driver is 7
+            ' 006BBC is VAN3 in the Callsigns table; VAN3's driver is 7. A long line with no '>' is passed over.
+            unit.Send(New String("X"c, 200) & vbCr)
             unit.Send(GenerateMessageLine("006BBC", "APRS", MT.PositionReport, "006BBC", "ISERV", "$GPRMC,153012.000,A,3352.123,S,15112.345,E,12.5,270.0,161226,,", "ISERV0000000001") & vbCr)
             dispatch.WaitFor("VAN3>APRS:$GPRMC,153012.000,A,3352.123,S,15112.345,E,12.5,270,161226,,")
             Dim r As Integer = Row(User, "VAN3")
