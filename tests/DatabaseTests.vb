@@ -41,18 +41,18 @@ Public Class DatabaseTests
                    box.Controls.OfType(Of TextBox).Single().Text = answer
                    box.AcceptButton.PerformClick()
                End Sub)
-        RunningProgram.WaitUntil(Function() prompt() Is Nothing)
+        RunningProgram.WaitUntil(Function() box.IsDisposed)
         Return P.UI(Function() F.mnuUpdateVehicle.Checked)
     End Function
 
     <Fact> Public Sub UpdateVehicleDetailsAsksTheSetPasswordAndWritesAnEditOnTheSecondClick()
-        Dim old As String = GetSetting("iServ", "Update", "Password", Nothing)
+        Dim old As String = GetSetting("iServ", "Update", "Password", "")
         SaveSetting("iServ", "Update", "Password", "Depot7")
         Try
             Assert.False(AnswerPassword("password"))
             Assert.True(AnswerPassword("depot7"))
         Finally
-            If old Is Nothing Then DeleteSetting("iServ", "Update", "Password") Else SaveSetting("iServ", "Update", "Password", old)
+            If old = "" Then DeleteSetting("iServ", "Update", "Password") Else SaveSetting("iServ", "Update", "Password", old)
         End Try
         Dim r As Integer = RunningProgram.FindRow(F.dgdVehicles, 2, "VAN6")
         F.dgdVehicles.ActiveSheet.Cells(r, 3).Text = "NEW123"
