@@ -86,7 +86,6 @@ Public Class MessageQueue
 			Dim tmplat As Double
 			Dim tmplong As Double
 			Dim myline As String
-			Dim tmpreset As Double
 			If APRSlib2.APRSPacketLatDouble = 0 And APRSlib2.APRSPacketLongDouble = 0 Then
 				If Len(APRSlib2.APRSPacketFailure) > 0 Then
 					Return inputline & "GPRMC" & APRSlib2.APRSPacketFailure
@@ -109,7 +108,6 @@ Public Class MessageQueue
 				tmplat = tmplat * 60
 				myline = myline & Format(tmplat, "00.000")
 				myline = myline & "," & Latdirection & ","
-				tmplat = tmpreset
 				tmplong = APRSlib2.APRSPacketLongDouble
 				If tmplong < 0 Then
 					LongDirection = "W"
@@ -161,12 +159,10 @@ Public Class MessageQueue
 		parent = par
     End Sub
     Public Sub DeleteFromList(ByVal ToCall As String, ByVal FromCall As String, ByVal MsgID As String)
-        Dim mysheet As AxFPSpread.AxvaSpread
         Dim row As Integer
         'messagequeue
         System.Diagnostics.Debug.WriteLine("Del " & ToCall & " " & FromCall & "  " & MsgID)
-        mysheet = messagequeue
-        With mysheet
+        With messagequeue
             For row = 1 To .MaxRows
                 .Row = row
                 .Col = MessageQueue_FromCall
@@ -185,7 +181,6 @@ Public Class MessageQueue
                 End If
             Next
         End With
-        mysheet = Nothing
 	End Sub
 	Public Function OpenDatabase(ByVal inconnType As Integer, ByVal InConnString As String) As System.Data.IDbConnection
 		connType = inconnType
@@ -981,7 +976,7 @@ processmessage:
     End Function
     Public Function ProcessLine(ByVal InputLine As String, ByVal DriverID As Integer) As String
         Dim newmessageline As String
-		Dim lenny As String
+		Dim NewMessageSeq As String
 		Dim MyAPRSx As New APRSlib2
 
         System.Diagnostics.Debug.WriteLine("Processline " & InputLine)
@@ -1046,13 +1041,13 @@ processmessage:
                         .APRSPacketMessageType = APRSlib2.MessageType.JobAccept Or
                         .APRSPacketMessageType = APRSlib2.MessageType.JobComplete Then
                     LogUpdateJobAsXML(.APRSPacketMessageJobID, CShort(.APRSPacketMessageType), DriverID, GetVehicleIDfromName(.APRSPacketSource), txtPositionDirectory)
-                    lenny = GenerateMessageSequence()
+                    NewMessageSeq = GenerateMessageSequence()
                     If .APRSPacketMessageTo = "ISERV" Then
-                        newmessageline = GenerateMessageLine("ISERV", .APRSPacketMessageTo, .APRSPacketMessageType, .APRSPacketMessageFrom, .APRSPacketMessageTo, .APRSPacketMessageJobResult & .APRSPacketMessageJobID & " " & .APRSPacketMessageText, lenny)
-                        AddToOutgoing(.APRSPacketMessageTo, "ISERV", newmessageline, lenny, 0, "ACK", 30, 2)
+                        newmessageline = GenerateMessageLine("ISERV", .APRSPacketMessageTo, .APRSPacketMessageType, .APRSPacketMessageFrom, .APRSPacketMessageTo, .APRSPacketMessageJobResult & .APRSPacketMessageJobID & " " & .APRSPacketMessageText, NewMessageSeq)
+                        AddToOutgoing(.APRSPacketMessageTo, "ISERV", newmessageline, NewMessageSeq, 0, "ACK", 30, 2)
                     Else
-                        newmessageline = GenerateMessageLine("ISERV", .APRSPacketMessageTo, .APRSPacketMessageType, "ISERV", .APRSPacketMessageTo, .APRSPacketMessageJobResult & .APRSPacketMessageJobID & " " & .APRSPacketMessageText, lenny)
-                        AddToOutgoing(.APRSPacketMessageTo, "ISERV", newmessageline, lenny, 0, "", 30, 2)
+                        newmessageline = GenerateMessageLine("ISERV", .APRSPacketMessageTo, .APRSPacketMessageType, "ISERV", .APRSPacketMessageTo, .APRSPacketMessageJobResult & .APRSPacketMessageJobID & " " & .APRSPacketMessageText, NewMessageSeq)
+                        AddToOutgoing(.APRSPacketMessageTo, "ISERV", newmessageline, NewMessageSeq, 0, "", 30, 2)
                     End If
                     SpecialAckMessage(.APRSPacketMessageFrom, "ISERV", .APRSPacketMessageSeq, .APRSPacketMessageFrom, .APRSPacketMessageTo, .APRSPacketMessageSeq)
                 Else
@@ -1098,20 +1093,18 @@ skipdecline:
     Public Function IsItInOutgoingQueue(ByVal toCall As String, ByVal FromCall As String, ByVal MessageLine As String, ByVal MsgID As String, ByVal Expiry As Double, ByVal mode As String) As Integer
         Dim intRow As Integer
         Dim x As String
-        Dim sheeter As AxFPSpread.AxvaSpread
-        sheeter = messagequeue
-        If sheeter.MaxRows < 1 Then
+        If messagequeue.MaxRows < 1 Then
             IsItInOutgoingQueue = 0
             Exit Function
         End If
-        With sheeter
+        With messagequeue
             For intRow = 1 To .MaxRows
                 .Row = intRow
                 .Col = MessageQueue_FromCall
                 If UCase(.Value) = FromCall Then
                     .Col = MessageQueue_ToCall
                     If UCase(.Value) = toCall Then
-                        .Col = 6
+                        .Col = Messagequeue_Ack
                         If .Value = mode Then
                             .Col = MessageQueue_MessageID
                             x = x & " " & .Value
@@ -1136,20 +1129,18 @@ skipdecline:
         If Len(JobNum) = 0 Then
             Return False
         End If
-        Dim sheeter As AxFPSpread.AxvaSpread
-        sheeter = messagequeue
-        If sheeter.MaxRows < 1 Then
+        If messagequeue.MaxRows < 1 Then
             IsTheJobInOutgoingQueue = 0
             Exit Function
         End If
-        With sheeter
+        With messagequeue
             For intRow = 1 To .MaxRows
                 .Row = intRow
                 .Col = MessageQueue_FromCall
                 If UCase(.Value) = FromCall Then
                     .Col = MessageQueue_ToCall
                     If UCase(.Value) = toCall Then
-                        .Col = 3
+                        .Col = MessageQueue_Message
                         MyAPRSX.aprs_decode(.Value)
                         If JobNum = MyAPRSX.APRSPacketMessageJobID Then
                             Return True
@@ -1162,8 +1153,6 @@ skipdecline:
     End Function
     Public Sub AddToOutgoing(ByVal toCall As String, ByVal FromCall As String, ByVal MessageLine As String, ByVal MsgID As String, ByVal Expiry As Double, ByVal mode As String, ByVal sendevery As Integer, ByVal InitialOffset As Integer)
         Dim Lupper As Long
-        Dim sheeter As AxFPSpread.AxvaSpread
-        sheeter = messagequeue
         If IsItInOutgoingQueue(toCall, FromCall, MessageLine, MsgID, Expiry, mode) Then
             Exit Sub
         End If
@@ -1176,30 +1165,29 @@ skipdecline:
         If Len(FromCall) = 0 Or Len(toCall) = 0 Then
             MsgBox("juishads")
         End If
-        With sheeter
+        With messagequeue
             .MaxRows = .MaxRows + 1
-            sheeter.Row = sheeter.MaxRows
-            sheeter.Col = MessageQueue_FromCall
-            sheeter.Value = UCase(FromCall)
-            sheeter.Col = MessageQueue_ToCall
-            sheeter.Value = UCase(toCall)
-            sheeter.Col = MessageQueue_Message
-            sheeter.TypeMaxEditLen = 256
-            sheeter.Value = MessageLine
-            sheeter.Col = MessageQueue_MessageID
-            sheeter.Value = MsgID
-            sheeter.Col = MessageQueue_Expiry
-            sheeter.Value = CStr(Expiry)
-            sheeter.Col = MessageQueue_SendEvery
-            sheeter.Value = CStr(sendevery)
-            sheeter.Col = MessageQueue_SendAt
-            sheeter.Value = CStr(Now.AddSeconds(InitialOffset))
-            sheeter.Col = Messagequeue_Ack
+            .Row = .MaxRows
+            .Col = MessageQueue_FromCall
+            .Value = UCase(FromCall)
+            .Col = MessageQueue_ToCall
+            .Value = UCase(toCall)
+            .Col = MessageQueue_Message
+            .TypeMaxEditLen = 256
+            .Value = MessageLine
+            .Col = MessageQueue_MessageID
+            .Value = MsgID
+            .Col = MessageQueue_Expiry
+            .Value = CStr(Expiry)
+            .Col = MessageQueue_SendEvery
+            .Value = CStr(sendevery)
+            .Col = MessageQueue_SendAt
+            .Value = CStr(Now.AddSeconds(InitialOffset))
+            .Col = Messagequeue_Ack
             If Mid(MessageLine, InStr(MessageLine, ":") + 3, 1) = " " Then
                 mode = "ACK"
             End If
-            sheeter.Value = mode
+            .Value = mode
         End With
-        sheeter = Nothing
     End Sub
 End Class
