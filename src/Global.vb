@@ -69,6 +69,6 @@ Public Module APRSLines
         hundredths = CLng(Math.Round(value * 6000, MidpointRounding.AwayFromZero))
         degrees = hundredths \ 6000
         Return degrees.ToString(DegreeFormat, Globalization.CultureInfo.InvariantCulture) &
-            (CDbl(hundredths - degrees * 6000) / 100).ToString("00.00", Globalization.CultureInfo.InvariantCulture)
+            ((hundredths - degrees * 6000) / 100).ToString("00.00", Globalization.CultureInfo.InvariantCulture)
     End Function
 End Module

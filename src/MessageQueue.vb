@@ -143,7 +143,7 @@ Public Class MessageQueue
 		End Get
 		Set(ByVal value)
 			If Right$(CStr(value), 1) <> "\" Then
-				txtPositionDirectory = CStr(value & "\")
+				txtPositionDirectory = value & "\"
 			Else
 				txtPositionDirectory = CStr(value)
 			End If
@@ -480,7 +480,7 @@ Public Class MessageQueue
                 myline = myline & "," & Format(fpspread.Cells(rowc, 4).Text, "")
                 myline = myline & "," & Format(fpspread.Cells(rowc, 5).Text, "")
                 myline = myline & "," & Format(CDate(fpspread.Cells(rowc, 6).Text).ToUniversalTime(), "ddMMyy") & ",,"
-                myline = myline & CStr(Chr(13)) & CStr(Chr(10))
+                myline = myline & vbCrLf
             Next
             fpspread = Nothing
             GetLatestPositions = myline
@@ -694,8 +694,8 @@ processmessage:
                         MyMessageSource = mytable.Rows(rowCount)("MessageSource")
                         MyMessageText = mytable.Rows(rowCount)("MessageText")
                         MyMessageSeq = "ISERV" & Format(DateDiff("s", DateSerial(1970, 1, 1), Now), "00000000")
-                        MyNewMessage = GenerateMessageLine("ISERV", MyMessageSource, APRSlib2.MessageType.P2PMessage, "ISERV", MyMessageSource, "Declined job " & MyMessageText & "|" & MyMessageSeq, CStr(0))
-                        AddToOutgoing("ISERV", MyMessageSource, MyNewMessage, MyMessageSeq, 0, CStr(64), 60, 2)
+                        MyNewMessage = GenerateMessageLine("ISERV", MyMessageSource, APRSlib2.MessageType.P2PMessage, "ISERV", MyMessageSource, "Declined job " & MyMessageText & "|" & MyMessageSeq, "0")
+                        AddToOutgoing("ISERV", MyMessageSource, MyNewMessage, MyMessageSeq, 0, "64", 60, 2)
                         LogUpdateJob = True
                         Exit Function
                     End If
@@ -898,7 +898,7 @@ processmessage:
                     If mytable.Rows(rowCount)("MessageDest") <> UserName Then
                     End If
                 End If
-                myLine = GenerateMessageLine("ISERVD", UserName, APRSlib2.MessageType.JobAdd, mytable.Rows(rowCount)("MessageSource"), mytable.Rows(rowCount)("MessageDest"), Chr(mytable.Rows(rowCount).Item("Status")) & mytable.Rows(rowCount).Item("JobID") & " " & mytable.Rows(rowCount).Item("MessageText"), CStr(0))
+                myLine = GenerateMessageLine("ISERVD", UserName, APRSlib2.MessageType.JobAdd, mytable.Rows(rowCount)("MessageSource"), mytable.Rows(rowCount)("MessageDest"), Chr(mytable.Rows(rowCount).Item("Status")) & mytable.Rows(rowCount).Item("JobID") & " " & mytable.Rows(rowCount).Item("MessageText"), "0")
                 AddToOutgoing(UserName, mytable.Rows(rowCount)("MessageSource"), myLine, "", 0, "", 60 + rowCount * 2, rowCount * 2)
             Next
         Catch ex As Exception
@@ -939,7 +939,7 @@ processmessage:
                         Continue For
                     End If
                 End If
-                myLine = GenerateMessageLine("ISERVD", UserName, APRSlib2.MessageType.JobAdd, mytable.Rows(rowCount)("MessageSource"), UserName, Chr(mytable.Rows(rowCount).Item("Status")) & mytable.Rows(rowCount).Item("JobID") & " " & mytable.Rows(rowCount).Item("MessageText"), CStr(0))
+                myLine = GenerateMessageLine("ISERVD", UserName, APRSlib2.MessageType.JobAdd, mytable.Rows(rowCount)("MessageSource"), UserName, Chr(mytable.Rows(rowCount).Item("Status")) & mytable.Rows(rowCount).Item("JobID") & " " & mytable.Rows(rowCount).Item("MessageText"), "0")
                 AddToOutgoing(UserName, mytable.Rows(rowCount)("MessageSource"), myLine, "", 0, "", 60 + rowCount * 2, rowCount * 2)
             Next
         Catch ex As Exception
@@ -967,8 +967,8 @@ processmessage:
         myDataAdapter.Fill(myDataset, "HardwareCallsigns")
         mytable = myDataset.Tables("HardwareCallsigns")
         For rowCount = 0 To mytable.Rows.Count - 1 ' For each row in the updated spreadsheet
-            myLine = GenerateMessageLine("ISERV", UserName, APRSlib2.MessageType.UserAdd, "ISERV", UserName, mytable.Rows(rowCount)("Callsign"), CStr(0))
-            AddToOutgoing(UserName, "ISERV", myLine, CStr(GetMessageIDfromLine(myLine)), 0, CStr(""), 30 + rowCount * 2, rowCount * 2)
+            myLine = GenerateMessageLine("ISERV", UserName, APRSlib2.MessageType.UserAdd, "ISERV", UserName, mytable.Rows(rowCount)("Callsign"), "0")
+            AddToOutgoing(UserName, "ISERV", myLine, CStr(GetMessageIDfromLine(myLine)), 0, "", 30 + rowCount * 2, rowCount * 2)
         Next
     End Sub
     Public Function GetMessageIDfromLine(ByVal MyLine As String)
@@ -988,23 +988,23 @@ processmessage:
                     .APRSPacketMessageTo, .APRSPacketMessageSeq)
 
                 If .APRSPositionGood = True Then
-                    LogPositionsasXML(.APRSPacketSource, DriverID, CDbl(.APRSPacketLatDouble), CDbl(.APRSPacketLongDouble),
-                        CDate(.APRSPacketDateTime), .APRSPacketSpeed, .APRSPacketcourse, .APRSPacketAltitude, txtPositionDirectory)
-                    positionsAddUpdate(.APRSPacketMessageFrom, CDbl(.APRSPacketLatDouble), CDbl(.APRSPacketLongDouble), CInt(.APRSPacketAltitude),
-                        CInt(.APRSPacketSpeed), CInt(.APRSPacketcourse), CDate(.APRSPacketDateTime))
+                    LogPositionsasXML(.APRSPacketSource, DriverID, .APRSPacketLatDouble, .APRSPacketLongDouble,
+                        .APRSPacketDateTime, .APRSPacketSpeed, .APRSPacketcourse, .APRSPacketAltitude, txtPositionDirectory)
+                    positionsAddUpdate(.APRSPacketMessageFrom, .APRSPacketLatDouble, .APRSPacketLongDouble, CInt(.APRSPacketAltitude),
+                        CInt(.APRSPacketSpeed), CInt(.APRSPacketcourse), .APRSPacketDateTime)
                 End If
                 ProcessLine = Me(InputLine)
                 Exit Function
             ElseIf .APRSPositionGood = True Then
-                positionsAddUpdate(.APRSPacketSource, CDbl(.APRSPacketLatDouble), CDbl(.APRSPacketLongDouble),
-                    CInt(.APRSPacketAltitude), CInt(.APRSPacketSpeed), CInt(.APRSPacketcourse), CDate(.APRSPacketDateTime))
-                LogPositionsasXML(.APRSPacketSource, DriverID, CDbl(.APRSPacketLatDouble), CDbl(.APRSPacketLongDouble),
-                    CDate(.APRSPacketDateTime), .APRSPacketSpeed, .APRSPacketcourse, .APRSPacketAltitude, txtPositionDirectory)
+                positionsAddUpdate(.APRSPacketSource, .APRSPacketLatDouble, .APRSPacketLongDouble,
+                    CInt(.APRSPacketAltitude), CInt(.APRSPacketSpeed), CInt(.APRSPacketcourse), .APRSPacketDateTime)
+                LogPositionsasXML(.APRSPacketSource, DriverID, .APRSPacketLatDouble, .APRSPacketLongDouble,
+                    .APRSPacketDateTime, .APRSPacketSpeed, .APRSPacketcourse, .APRSPacketAltitude, txtPositionDirectory)
                 ProcessLine = Me(InputLine)
                 Exit Function
             ElseIf .APRSMessageGood Then
                 If .APRSPacketMessageAck = False Then
-                    LogMessageToXML(.APRSPacketMessageFrom, DriverID, CDbl(.APRSPacketLatDouble), CDbl(.APRSPacketLongDouble), CDate(.APRSPacketMessageDateTime),
+                    LogMessageToXML(.APRSPacketMessageFrom, DriverID, .APRSPacketLatDouble, .APRSPacketLongDouble, .APRSPacketMessageDateTime,
                         CInt(.APRSPacketSpeed), CInt(.APRSPacketcourse), .APRSPacketAltitude, .APRSPacketMessageType,
                         .APRSPacketMessageFrom, .APRSPacketMessageTo, .APRSPacketMessageText,
                         .APRSPacketMessageSeq, .APRSPacketMessageJobID, txtPositionDirectory)
@@ -1024,10 +1024,10 @@ processmessage:
                     Or (.APRSPacketMessageFrom <> "ISERV" And .APRSPacketMessageAck = True)) Then
                     If .APRSPacketMessageAck = True Then
                         newmessageline = GenerateMessageLine("ISERV", .APRSPacketMessageFrom, .APRSPacketMessageType, .APRSPacketMessageFrom, .APRSPacketMessageTo, FixMessageJobID(.APRSPacketMessageJobID) & .APRSPacketMessageText, .APRSPacketMessageSeq)
-                        AddToOutgoing(.APRSPacketMessageTo, .APRSPacketMessageFrom, newmessageline, CStr(.APRSPacketMessageSeq), 0, "ACK", 5, 2)
+                        AddToOutgoing(.APRSPacketMessageTo, .APRSPacketMessageFrom, newmessageline, .APRSPacketMessageSeq, 0, "ACK", 5, 2)
                     Else
                         newmessageline = GenerateMessageLine("ISERV", .APRSPacketMessageTo, .APRSPacketMessageType, .APRSPacketMessageFrom, .APRSPacketMessageTo, FixMessageJobID(.APRSPacketMessageJobID) & .APRSPacketMessageText, .APRSPacketMessageSeq)
-                        AddToOutgoing(.APRSPacketMessageTo, .APRSPacketMessageFrom, newmessageline, CStr(.APRSPacketMessageSeq), 0, "ACK", 5, 2)
+                        AddToOutgoing(.APRSPacketMessageTo, .APRSPacketMessageFrom, newmessageline, .APRSPacketMessageSeq, 0, "ACK", 5, 2)
                     End If
                     Exit Function
                 End If

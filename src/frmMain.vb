@@ -459,7 +459,7 @@ Public Class frmMain
                                             .Cells(i, connections.User).Text = Mid(Data, 1, Data.IndexOf(">"))
                                         End If
                                     Else
-                                        MessageQueue.ProcessLine(.Cells(i, connections.User).Text & ">APRS:" & Data.ToString, 0)
+                                        MessageQueue.ProcessLine(.Cells(i, connections.User).Text & ">APRS:" & Data, 0)
                                         M110Callsign = .Cells(i, connections.User).Text
                                         Exit Try
                                     End If
@@ -488,7 +488,7 @@ Public Class frmMain
                     u = e.Value
                     If u.Tcp.Stream.CanWrite And u.Tcp.LocalEndPoint.Port <> 8001 Then
 
-                        u.Tcp.Stream.Write(M110Callsign & ">APRS:" & Data.ToString & vbCrLf)
+                        u.Tcp.Stream.Write(M110Callsign & ">APRS:" & Data & vbCrLf)
 
                     End If
                 End If
@@ -546,7 +546,7 @@ Public Class frmMain
                             If InStr(Data, ">") > 0 Then
                                 Data = NetCallsign & Data.Substring(Data.IndexOf(">"))
                             End If
-                            MessageText = MessageQueue.ProcessLine(Data.ToString, DriverID)
+                            MessageText = MessageQueue.ProcessLine(Data, DriverID)
                             If Len(MessageText) > 0 And InStr(MessageText, "GPRMC") > 0 Then
                                 Data = MessageText
                             End If
@@ -600,9 +600,9 @@ Public Class frmMain
                     If u.Tcp.Stream.CanWrite And u.Tcp.LocalEndPoint.Port <> 8001 Then
                         If InStr(Data, ">") > 0 And InStr(Data, ">") <> 0 Then
 
-                            u.Tcp.Stream.Write(Data.ToString & vbCrLf)
+                            u.Tcp.Stream.Write(Data & vbCrLf)
                         Else
-                            u.Tcp.Stream.Write(NetCallsign & ">APRS:" & Data.ToString & vbCrLf)
+                            u.Tcp.Stream.Write(NetCallsign & ">APRS:" & Data & vbCrLf)
 
                         End If
                     End If
@@ -692,7 +692,7 @@ Public Class frmMain
         If Mid(Data, 1, 1) = "#" Then
             Exit Sub
         End If
-        MessageQueue.ProcessLine(Data.ToString, 0)
+        MessageQueue.ProcessLine(Data, 0)
         If Data.IndexOf(">") > 1 And Not Mid(Data, Data.IndexOf(":") + 4, 1) = " " Then
             NetCallsign = (Mid(Data, 1, Data.IndexOf(">")))
         End If
