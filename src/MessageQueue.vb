@@ -257,8 +257,6 @@ Public Class MessageQueue
 		Dim strSQL As String
 		Dim myDataAdapter As OleDb.OleDbDataAdapter
 		Dim myDataset As DataSet
-		Dim strOperator As String
-		Dim RecordCount As Integer
 		Dim rowCount As Integer
 
 		strSQL = "Select * from VehicleDetails"
@@ -414,8 +412,6 @@ Public Class MessageQueue
         Dim strSQL As String
         Dim myDataAdapter As OleDb.OleDbDataAdapter
         Dim myDataset As DataSet
-        Dim strOperator As String
-        Dim RecordCount As Integer
         Dim rowCount As Integer
         Dim myline As String
         strSQL = "Select * from LatestPositions"
@@ -492,7 +488,6 @@ Public Class MessageQueue
 	Public Function LogPositionsasXML(ByVal Vehicle As String, ByVal driver As Integer, ByVal lat As Double, ByVal lon As Double,
 	 ByVal PosDateTime As Date, ByVal speed As Long, ByVal heading As Long, ByVal altitude As Long, ByVal txtdirectory As String) As Integer
 		Dim PositionID As String
-		Dim MessageDateTime As String
 		Dim xmlX As Xml.XmlTextWriter
 		' ISERVPOS_DATE_COUNTER
 		VBMath.Randomize()
@@ -543,7 +538,6 @@ Public Class MessageQueue
 	 ByVal MessageType As Short, ByVal FromMessageCall As String, ByVal ToMessageCall As String, ByVal MessageText As String,
 	 ByVal MessageSequence As String, ByVal JobID As String, ByVal txtdirectory As String)
 		Dim PositionID As String
-		Dim MessageDateTime As String
 		Dim xmlX As Xml.XmlTextWriter
 		' ISERVPOS_DATE_COUNTER
 		Try
@@ -598,7 +592,6 @@ Public Class MessageQueue
 	Public Function LogUpdateJobAsXML(ByVal JobID As String, ByVal JobStatus As Short,
 	 ByVal driver As Integer, ByVal vehicle As Integer, ByVal txtdirectory As String)
 		Dim MessageID As String
-		Dim MessageDateTime As String
 		Dim xmlX As Xml.XmlTextWriter
 		' ISERVPOS_DATE_COUNTER
 		Try
@@ -640,8 +633,6 @@ Public Class MessageQueue
         Dim strSQL As String
         Dim myDataAdapter As OleDb.OleDbDataAdapter
         Dim myDataset As DataSet
-        Dim strOperator As String
-        Dim RecordCount As Integer
         Dim rowCount As Integer
         Dim comm As OleDb.OleDbCommandBuilder
         Dim mytable As DataTable
@@ -818,7 +809,6 @@ processmessage:
         Dim DriverDesc As String
         Dim Phonelevel As Integer
         Dim myLine As String
-        Dim UID As Integer
         Dim rowCount As Integer
         DriverDesc = getDriverDisplayNamefromPin(UserName)
         Phonelevel = getphonelevelfromPin(UserName)
@@ -872,13 +862,9 @@ processmessage:
         Dim strSQL As String
         Dim myDataAdapter As OleDb.OleDbDataAdapter
         Dim myDataset As DataSet
-        Dim strOperator As String
-        Dim RecordCount As Integer
         Dim rowCount As Integer
         Dim comm As OleDb.OleDbCommandBuilder
         Dim mytable As DataTable
-        Dim myrow As DataRow
-        Dim myText As String
         Dim myLine As String
         Try
             strSQL = "SELECT DISTINCT Jobs.JobID, Jobs.Vehicle, Jobs.Driver, Jobs.Status, Messages.MessageText, Messages.MessageSource, " & _
@@ -912,13 +898,9 @@ processmessage:
         Dim strSQL As String
         Dim myDataAdapter As OleDb.OleDbDataAdapter
         Dim myDataset As DataSet
-        Dim strOperator As String
-        Dim RecordCount As Integer
         Dim rowCount As Integer
         Dim comm As OleDb.OleDbCommandBuilder
         Dim mytable As DataTable
-        Dim myrow As DataRow
-        Dim myText As String
         Dim myLine As String
         Try
             strSQL = "SELECT DISTINCT Jobs.JobID, Jobs.Vehicle, Jobs.Driver, Jobs.Status, Messages.MessageText, Messages.MessageSource, " & _
@@ -953,12 +935,9 @@ processmessage:
         Dim strSQL As String
         Dim myDataAdapter As OleDb.OleDbDataAdapter
         Dim myDataset As DataSet
-        Dim strOperator As String
-        Dim RecordCount As Integer
         Dim rowCount As Integer
         Dim comm As OleDb.OleDbCommandBuilder
         Dim mytable As DataTable
-        Dim myrow As DataRow
         Dim myLine As String
         strSQL = "SELECT Callsign from HardwareCallsigns"
         myDataAdapter = New OleDb.OleDbDataAdapter(strSQL, DataBaseConnection)
@@ -1092,7 +1071,6 @@ skipdecline:
     End Sub
     Public Function IsItInOutgoingQueue(ByVal toCall As String, ByVal FromCall As String, ByVal MessageLine As String, ByVal MsgID As String, ByVal Expiry As Double, ByVal mode As String) As Integer
         Dim intRow As Integer
-        Dim x As String
         If messagequeue.MaxRows < 1 Then
             IsItInOutgoingQueue = 0
             Exit Function
@@ -1107,7 +1085,6 @@ skipdecline:
                         .Col = Messagequeue_Ack
                         If .Value = mode Then
                             .Col = MessageQueue_MessageID
-                            x = x & " " & .Value
                             If UCase(.Value) = MsgID Then
                                 IsItInOutgoingQueue = True
                                 Exit Function
@@ -1121,7 +1098,6 @@ skipdecline:
     End Function
     Public Function IsTheJobInOutgoingQueue(ByVal toCall As String, ByVal FromCall As String, ByVal MessageLine As String, ByVal MsgID As String, ByVal Expiry As Double, ByVal mode As String) As Integer
         Dim intRow As Integer
-        Dim x As String
         Dim MyAPRSX As New APRSlib2
         Dim JobNum As String
         MyAPRSX.aprs_decode(MessageLine)
@@ -1152,7 +1128,6 @@ skipdecline:
         Return False
     End Function
     Public Sub AddToOutgoing(ByVal toCall As String, ByVal FromCall As String, ByVal MessageLine As String, ByVal MsgID As String, ByVal Expiry As Double, ByVal mode As String, ByVal sendevery As Integer, ByVal InitialOffset As Integer)
-        Dim Lupper As Long
         If IsItInOutgoingQueue(toCall, FromCall, MessageLine, MsgID, Expiry, mode) Then
             Exit Sub
         End If

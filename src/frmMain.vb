@@ -358,7 +358,6 @@ Public Class frmMain
         Return 0
     End Function
     Private Sub Tick_Process()
-        Dim mdiEnumerator As IDictionaryEnumerator = mcolText.GetEnumerator()
         Dim o, i As Integer
         Dim sendid
         Dim txtline As String
@@ -520,9 +519,6 @@ Public Class frmMain
             If InStr(Data, ">") < 20 And InStr(Data, ">") > 1 Then NetCallsign = (Mid(Data, 1, InStr(Data, ">") - 1))
         End If
 
-        Dim sendcallsign As String
-        sendcallsign = NetCallsign
-
         Dim MessageText As String
         SyncLock lckSpreadConnections
             With fpspreadconnections.ActiveSheet
@@ -650,7 +646,6 @@ Public Class frmMain
     End Function
     Private Function translate(ByVal Address As String, ByVal IncomingDirection As Integer) As String
         With dgdCallsignTranslation.ActiveSheet
-            Dim NetCallsign As String
             Dim i As Integer
             'Translate it the other way around...
             For i = 0 To .RowCount - 1
@@ -671,10 +666,7 @@ Public Class frmMain
     Private Function GetCallsignFromHardwareAddress(ByVal HardwareAddress As String) As String
         Dim i As Integer
         With dgdCallsignTranslation.ActiveSheet
-            Dim NetCallsign As String
-
             For i = 0 To .RowCount - 1
-                NetCallsign = .Cells(i, 0).Text
                 If .Cells(i, 0).Text = HardwareAddress Then
                     Return .Cells(i, 1).Text
                 End If
@@ -795,7 +787,6 @@ Public Class frmMain
 
             With fpspreadconnections.ActiveSheet
                 Dim i As Integer
-                Dim j As Integer
                 If Len(callsign) = 0 Then Exit Sub
                 If .RowCount > 0 Then
                     For i = 0 To .RowCount - 1
@@ -816,7 +807,6 @@ Public Class frmMain
 
             With fpspreadconnections.ActiveSheet
                 Dim i As Integer
-                Dim j As Integer
                 If Len(senderid) = 0 Then Exit Sub
                 If .RowCount > 0 Then
                     For i = 0 To .RowCount - 1
@@ -970,7 +960,7 @@ Public Class frmMain
     End Sub
     Private Sub Tick_Process2()
         With fpOutgoingMessageQueue
-            Dim oldCI, ToCallsign As String
+            Dim AckMode As String
             Dim i As Integer
             Dim sendEvery As Integer
             If fpOutgoingMessageQueue.MaxRows = 0 Then
@@ -1004,11 +994,9 @@ Public Class frmMain
                         SendMessage(i)
 
                         .Col = MessageQueue_Ack
-                        ToCallsign = .Value
+                        AckMode = .Value
 
-                        .Col = MessageQueue_ToCall
-                        oldCI = .Value
-                        If Not Len(ToCallsign) = 0 Then
+                        If Not Len(AckMode) = 0 Then
                             .Row = i
                             .Row2 = i
                             .Action = FPSpread.ActionConstants.ActionDeleteRow
@@ -1106,7 +1094,6 @@ Public Class frmMain
     End Sub
 
     Private Sub MenuItem14_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem14.Click
-        Dim myStream As System.IO.Stream
         Dim fileDialog As New System.Windows.Forms.OpenFileDialog()
         fileDialog.FileName = DataBaseFileName
         fileDialog.Filter = "Database Files (*.mdb)|*.mdb"
@@ -1221,7 +1208,7 @@ Public Class frmMain
 
                 Dim PassWord As String
                 Dim UserName As String
-                Dim Pnt, Pnt2 As Integer
+                Dim Pnt As Integer
                 If InStr(ClientRequest, "?") Then
                     index2 = ClientRequest.IndexOf("?") + 1
                     ClientRequestCommand = ClientRequest.Substring(index2)
@@ -1306,8 +1293,6 @@ Public Class frmMain
     End Sub
 
     Private Sub MenuItem18_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem18.Click
-        Dim myStream As System.IO.Stream
-        Dim fileDialog As New System.Windows.Forms.OpenFileDialog()
         Dim myFolder As New FolderBrowserDialog
 
         With myFolder
@@ -1324,8 +1309,6 @@ Public Class frmMain
     End Sub
 
     Private Sub MenuItem19_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem19.Click
-        Dim myStream As System.IO.Stream
-        Dim fileDialog As New System.Windows.Forms.OpenFileDialog()
         Dim myFolder As New FolderBrowserDialog
 
         With myFolder
@@ -1350,8 +1333,6 @@ Public Class frmMain
     End Sub
 
     Private Sub MenuItem20_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem20.Click
-        Dim myStream As System.IO.Stream
-        Dim fileDialog As New System.Windows.Forms.OpenFileDialog()
         Dim myFolder As New FolderBrowserDialog
 
         With myFolder
