@@ -445,9 +445,9 @@ Public Class MessageQueue
         Try
             fpspread = fpPositions.ActiveSheet
             For rowc = 0 To fpspread.RowCount - 1
-                myline = myline & fpspread.Cells(rowc, 0).Text & ">APRS:$GPRMC,"
-                myline = myline & Format(CDate(fpspread.Cells(rowc, 6).Text).ToUniversalTime(), "HHmmss") & ".000,A,"
-                tmplat = CDbl(fpspread.Cells(rowc, 1).Text)
+                myline = myline & fpspread.Cells(rowc, frmMain.Positions.Callsign).Text & ">APRS:$GPRMC,"
+                myline = myline & Format(CDate(fpspread.Cells(rowc, frmMain.Positions.Time).Text).ToUniversalTime(), "HHmmss") & ".000,A,"
+                tmplat = CDbl(fpspread.Cells(rowc, frmMain.Positions.Lat).Text)
                 If tmplat < 0 Then
                     Latdirection = "S"
                 Else
@@ -460,7 +460,7 @@ Public Class MessageQueue
                 tmplat = tmplat * 60
                 myline = myline & Format(tmplat, "00.000")
                 myline = myline & "," & Latdirection & ","
-                tmplong = fpspread.Cells(rowc, 2).Text
+                tmplong = fpspread.Cells(rowc, frmMain.Positions.Lon).Text
                 If tmplong < 0 Then
                     LongDirection = "W"
                 Else
@@ -473,9 +473,9 @@ Public Class MessageQueue
                 tmplong = tmplong * 60
                 myline = myline & Format(tmplong, "00.000")
                 myline = myline & "," & LongDirection
-                myline = myline & "," & Format(fpspread.Cells(rowc, 4).Text, "")
-                myline = myline & "," & Format(fpspread.Cells(rowc, 5).Text, "")
-                myline = myline & "," & Format(CDate(fpspread.Cells(rowc, 6).Text).ToUniversalTime(), "ddMMyy") & ",,"
+                myline = myline & "," & Format(fpspread.Cells(rowc, frmMain.Positions.Speed).Text, "")
+                myline = myline & "," & Format(fpspread.Cells(rowc, frmMain.Positions.Heading).Text, "")
+                myline = myline & "," & Format(CDate(fpspread.Cells(rowc, frmMain.Positions.Time).Text).ToUniversalTime(), "ddMMyy") & ",,"
                 myline = myline & vbCrLf
             Next
             fpspread = Nothing
@@ -819,10 +819,10 @@ processmessage:
         SyncLock parent.lckSpreadConnections
             spread = ConnectionsList.ActiveSheet
             For rowCount = 0 To spread.RowCount - 1
-                If spread.Cells(rowCount, 6).Text = from And Len(spread.Cells(rowCount, 6).Text) > 0 And Len(from) > 0 Then
-                    spread.Cells(rowCount, 8).Text = DriverDesc
-                    spread.Cells(rowCount, 9).Text = getDriverIDfromPin(UserName)
-                    SetDriverforVehiclename(from, CInt(spread.Cells(rowCount, 9).Text))
+                If spread.Cells(rowCount, frmMain.connections.User).Text = from And Len(spread.Cells(rowCount, frmMain.connections.User).Text) > 0 And Len(from) > 0 Then
+                    spread.Cells(rowCount, frmMain.connections.Driver).Text = DriverDesc
+                    spread.Cells(rowCount, frmMain.connections.DriverID).Text = getDriverIDfromPin(UserName)
+                    SetDriverforVehiclename(from, CInt(spread.Cells(rowCount, frmMain.connections.DriverID).Text))
                     Exit Sub
                 End If
             Next
@@ -835,24 +835,24 @@ processmessage:
         SyncLock lckPositions
             spread = fpPositions.ActiveSheet
             For vdriver = 0 To spread.RowCount - 1
-                If spread.Cells(vdriver, 0).Text = Callsign Then
-                    spread.Cells(vdriver, 1).Text = Format(Lat)
-                    spread.Cells(vdriver, 2).Text = Format(lon)
-                    spread.Cells(vdriver, 4).Text = Format(speed)
-                    spread.Cells(vdriver, 5).Text = Format(heading)
-                    spread.Cells(vdriver, 3).Text = Format(alt)
-                    spread.Cells(vdriver, 6).Text = Format(posdatetime.Add(TimeZone.CurrentTimeZone.GetUtcOffset(posdatetime)))
+                If spread.Cells(vdriver, frmMain.Positions.Callsign).Text = Callsign Then
+                    spread.Cells(vdriver, frmMain.Positions.Lat).Text = Format(Lat)
+                    spread.Cells(vdriver, frmMain.Positions.Lon).Text = Format(lon)
+                    spread.Cells(vdriver, frmMain.Positions.Speed).Text = Format(speed)
+                    spread.Cells(vdriver, frmMain.Positions.Heading).Text = Format(heading)
+                    spread.Cells(vdriver, frmMain.Positions.Alt).Text = Format(alt)
+                    spread.Cells(vdriver, frmMain.Positions.Time).Text = Format(posdatetime.Add(TimeZone.CurrentTimeZone.GetUtcOffset(posdatetime)))
                     Exit Sub
                 End If
             Next
             spread.RowCount = spread.RowCount + 1
-            spread.Cells(spread.RowCount - 1, 0).Text = Callsign
-            spread.Cells(spread.RowCount - 1, 1).Text = Format(Lat)
-            spread.Cells(spread.RowCount - 1, 2).Text = Format(lon)
-            spread.Cells(spread.RowCount - 1, 4).Text = Format(speed)
-            spread.Cells(spread.RowCount - 1, 5).Text = Format(heading)
-            spread.Cells(spread.RowCount - 1, 3).Text = Format(alt)
-            spread.Cells(spread.RowCount - 1, 6).Text = Format(posdatetime.Add(TimeZone.CurrentTimeZone.GetUtcOffset(posdatetime)))
+            spread.Cells(spread.RowCount - 1, frmMain.Positions.Callsign).Text = Callsign
+            spread.Cells(spread.RowCount - 1, frmMain.Positions.Lat).Text = Format(Lat)
+            spread.Cells(spread.RowCount - 1, frmMain.Positions.Lon).Text = Format(lon)
+            spread.Cells(spread.RowCount - 1, frmMain.Positions.Speed).Text = Format(speed)
+            spread.Cells(spread.RowCount - 1, frmMain.Positions.Heading).Text = Format(heading)
+            spread.Cells(spread.RowCount - 1, frmMain.Positions.Alt).Text = Format(alt)
+            spread.Cells(spread.RowCount - 1, frmMain.Positions.Time).Text = Format(posdatetime.Add(TimeZone.CurrentTimeZone.GetUtcOffset(posdatetime)))
             spread = Nothing
         End SyncLock
     End Sub

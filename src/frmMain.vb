@@ -119,23 +119,23 @@ Public Class frmMain
             .MaxRows = 0
             .MaxCols = 9
             .Row = 0
-            .Col = 1
+            .Col = MessageQueue_FromCall
             .Value = "From Message"
-            .Col = 2
+            .Col = MessageQueue_ToCall
             .Value = "To Message"
-            .Col = 3
+            .Col = MessageQueue_Message
             .Value = "Message Text"
-            .Col = 4
+            .Col = MessageQueue_MessageID
             .Value = "ID Sequence"
-            .Col = 5
+            .Col = MessageQueue_Expiry
             .Value = "Expiry Date"
-            .Col = 6
+            .Col = MessageQueue_Ack
             .Value = "ACK?"
-            .Col = 7
+            .Col = MessageQueue_SendAt
             .Value = "Send At"
-            .Col = 8
+            .Col = MessageQueue_SendEvery
             .Value = "Send Every"
-            .Col = 9
+            .Col = MessageQueue_Cancel
             .Value = "Delete"
             .Row = -1
             .CellType = FPSpread.CellTypeConstants.CellTypeButton
@@ -1348,7 +1348,7 @@ Public Class frmMain
         End With
     End Sub
     Private Sub fpOutgoingMessageQueue_ClickEvent(ByVal sender As System.Object, ByVal e As AxFPSpread._DSpreadEvents_ClickEvent) Handles fpOutgoingMessageQueue.ClickEvent
-        If e.col = 9 Then
+        If e.col = MessageQueue_Cancel Then
             With fpOutgoingMessageQueue
                 .Row = e.row
                 .Row2 = e.row
