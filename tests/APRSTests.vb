@@ -96,8 +96,8 @@ Public Class APRSTests
     End Sub
 
     <Fact> Public Sub ShortSequencesAreReplacedByNewDistinctOnes()
-        Dim one As String = GenerateMessageLine("ISERV", "VAN1", MT.UserAdd, "ISERV", "VAN1", "VAN2", CStr(0))
-        Dim two As String = GenerateMessageLine("ISERV", "VAN1", MT.UserAdd, "ISERV", "VAN1", "VAN3", CStr(0))
+        Dim one As String = GenerateMessageLine("ISERV", "VAN1", MT.UserAdd, "ISERV", "VAN1", "VAN2", "0")
+        Dim two As String = GenerateMessageLine("ISERV", "VAN1", MT.UserAdd, "ISERV", "VAN1", "VAN3", "0")
         Dim q = Queue()
         Assert.Matches("^ISERV\d{10}$", q.GetMessageIDfromLine(one))
         Assert.NotEqual(q.GetMessageIDfromLine(one), q.GetMessageIDfromLine(two))

@@ -1,3 +1,4 @@
+Imports Positions = iServ.frmMain.Positions
 Imports MT = iServ.APRSlib2.MessageType
 
 ''' <summary>
@@ -64,8 +65,8 @@ Public Class DatabaseTests
     <Fact> Public Sub LatestPositionsFromTheDatabaseAreLinesAndFillThePositionsTab()
         Dim lines As String = P.UI(Function() CStr(P.Queue.GetLatestPositionsDb()))
         Assert.Equal("VAN1>APRS:!3330.00S/15115.00E>090/010/A=000100 Fred Smith" & vbCrLf, lines)
-        Dim r As Integer = RunningProgram.FindRow(F.fpPositions, 0, "VAN1")
-        Assert.Equal("151.25", F.fpPositions.ActiveSheet.Cells(r, 2).Text)
+        Dim r As Integer = RunningProgram.FindRow(F.fpPositions, Positions.Callsign, "VAN1")
+        Assert.Equal("151.25", F.fpPositions.ActiveSheet.Cells(r, Positions.Lon).Text)
     End Sub
 
     <Fact> Public Sub LogUpdateJobInsertsUpdatesAndAnswersADecline()

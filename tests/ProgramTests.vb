@@ -1,3 +1,5 @@
+Imports Connections = iServ.frmMain.connections
+
 ''' <summary>
 ''' The window, its menus and its timer's jobs, with the program started as its Main starts it.
 ''' </summary>
@@ -68,17 +70,17 @@ Public Class ProgramTests
         Using local As New LineClient(5001), unit As New LineClient(8001)
             local.Send("VAN5>APRS:>here" & vbCr)
             unit.Send("VAN6>APRS:>here" & vbCr)
-            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN5") >= 0 And RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN6") >= 0)
-            For Each r In {RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN5"), RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN6")}
-                F.fpspreadconnections.ActiveSheet.Cells(r, 7).Text = CStr(Now.AddSeconds(-121))
+            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN5") >= 0 And RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN6") >= 0)
+            For Each r In {RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN5"), RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN6")}
+                F.fpspreadconnections.ActiveSheet.Cells(r, Connections.LastRX).Text = CStr(Now.AddSeconds(-121))
             Next
             P.Run("KillOldConnections")
             RunningProgram.WaitUntil(Function() unit.Closed)
             Assert.False(local.Closed)
-            Dim row As Integer = RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN5")
-            P.Run("fpSpreadConnections_ButtonClicked", Nothing, New FarPoint.Win.Spread.EditorNotifyEventArgs(row, 10))
+            Dim row As Integer = RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN5")
+            P.Run("fpSpreadConnections_ButtonClicked", Nothing, New FarPoint.Win.Spread.EditorNotifyEventArgs(row, Connections.Disconnect))
             RunningProgram.WaitUntil(Function() local.Closed)
-            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN5") < 0)
+            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN5") < 0)
         End Using
     End Sub
 
@@ -90,7 +92,7 @@ Public Class ProgramTests
         Assert.Equal("iServ Errors" & vbCrLf & "iMessage Not Running" & vbCrLf, P.UI(Function() F.NotifyIcon1.Text))
         Using imsg As New LineClient(5001)
             imsg.Send("IMSG>APRS:>here" & vbCr)
-            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, 6, "IMSG") >= 0)
+            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "IMSG") >= 0)
             P.Run("CheckStatus")
             Assert.Equal("iServ by Contoso Labs", P.UI(Function() F.NotifyIcon1.Text))
             Directory.Move(P.ExportDirectory, P.ExportDirectory & ".away")
@@ -139,8 +141,8 @@ Public Class ProgramTests
         Dim r As Integer
         Using c As New LineClient(5001)
             c.Send("VAN4>APRS:>here" & vbCr)
-            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN4") >= 0)
-            r = RunningProgram.FindRow(F.fpspreadconnections, 6, "VAN4")
+            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN4") >= 0)
+            r = RunningProgram.FindRow(F.fpspreadconnections, Connections.User, "VAN4")
             P.Run("frmMain_Closing", F, New ComponentModel.CancelEventArgs)
             RunningProgram.WaitUntil(Function() c.Closed)
             Assert.False(Listening(5001) Or Listening(8001))

@@ -1,3 +1,5 @@
+Imports Connections = iServ.frmMain.connections
+Imports Positions = iServ.frmMain.Positions
 Imports MT = iServ.APRSlib2.MessageType
 
 ''' <summary>
@@ -8,7 +10,6 @@ Imports MT = iServ.APRSlib2.MessageType
 Public Class TrafficTests
     Private ReadOnly P As RunningProgram
     Private ReadOnly F As frmMain
-    Const User As Integer = 6, StreamID As Integer = 4
 
     Public Sub New(ByVal program As RunningProgram)
         P = program
@@ -27,7 +28,7 @@ Public Class TrafficTests
     Private Function Unit(ByVal callsign As String) As LineClient
         Dim c As New LineClient(8001)
         c.Send(callsign & ">APRS:!3330.00S/15115.00E>000/000" & vbCr)
-        RunningProgram.WaitUntil(Function() Row(User, callsign) >= 0)
+        RunningProgram.WaitUntil(Function() Row(Connections.User, callsign) >= 0)
         Return c
     End Function
 
@@ -41,14 +42,14 @@ Public Class TrafficTests
             ' a line ending in ':' is relayed like any other, and so are the lines after it
             a.Send("VAN6>APRS:" & vbCr & line & vbCr)
             b.WaitFor("VAN6>APRS:" & vbCrLf & line & vbCrLf)
-            RunningProgram.WaitUntil(Function() Row(User, "VAN6") >= 0)
-            Dim r As Integer = Row(User, "VAN6")
-            Assert.Equal("5001", Cell(r, 0))
-            Assert.Equal(line, Cell(r, 5))
-            stream = Cell(r, StreamID)
+            RunningProgram.WaitUntil(Function() Row(Connections.User, "VAN6") >= 0)
+            Dim r As Integer = Row(Connections.User, "VAN6")
+            Assert.Equal("5001", Cell(r, Connections.LocalPort))
+            Assert.Equal(line, Cell(r, Connections.DataLine))
+            stream = Cell(r, Connections.StreamID)
             Assert.Contains("Line:" & line, P.UI(Function() F.lstStatus.Items.Cast(Of String).ToList()))
         End Using
-        RunningProgram.WaitUntil(Function() Row(StreamID, stream) < 0)
+        RunningProgram.WaitUntil(Function() Row(Connections.StreamID, stream) < 0)
     End Sub
 
     <Fact> Public Sub UnitLinesAreTranslatedProcessedAndRelayedAndAnOlderSessionIsClosed()
@@ -57,10 +58,10 @@ Public Class TrafficTests
             unit.Send(New String("X"c, 200) & vbCr)
             unit.Send(GenerateMessageLine("006BBC", "APRS", MT.PositionReport, "006BBC", "ISERV", "$GPRMC,153012.000,A,3352.123,S,15112.345,E,12.5,270.0,161226,,", "ISERV0000000001") & vbCr)
             dispatch.WaitFor("VAN3>APRS:$GPRMC,153012.000,A,3352.123,S,15112.345,E,12.5,270,161226,,")
-            Dim r As Integer = Row(User, "VAN3")
-            Assert.Equal("Fred Smith", Cell(r, 8))
-            Assert.Equal("7", Cell(r, 9))
-            Assert.True(RunningProgram.FindRow(F.fpPositions, 0, "VAN3") >= 0)
+            Dim r As Integer = Row(Connections.User, "VAN3")
+            Assert.Equal("Fred Smith", Cell(r, Connections.Driver))
+            Assert.Equal("7", Cell(r, Connections.DriverID))
+            Assert.True(RunningProgram.FindRow(F.fpPositions, Positions.Callsign, "VAN3") >= 0)
             Using again As New LineClient(8001)
                 again.Send("VAN3>APRS:!3352.12S/15112.34E>270/012" & vbCr)
                 RunningProgram.WaitUntil(Function() unit.Closed)
@@ -72,13 +73,13 @@ Public Class TrafficTests
     <Fact> Public Sub PositionsUpdateTheirRowAndWriteXMLFiles()
         Using c As New LineClient(5001)
             c.Send("VAN4>APRS:$GPRMC,153012.000,A,3352.123,S,15112.345,E,12.5,270.0,161226,," & vbCr)
-            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpPositions, 0, "VAN4") >= 0)
-            Dim r As Integer = RunningProgram.FindRow(F.fpPositions, 0, "VAN4")
+            RunningProgram.WaitUntil(Function() RunningProgram.FindRow(F.fpPositions, Positions.Callsign, "VAN4") >= 0)
+            Dim r As Integer = RunningProgram.FindRow(F.fpPositions, Positions.Callsign, "VAN4")
             Dim rows As Integer = F.fpPositions.ActiveSheet.RowCount
             RunningProgram.WaitUntil(Function() P.ExportFile("<Position>", "<Vehicle>4</Vehicle>", "<Speed>12</Speed>", "<Heading>270</Heading>") IsNot Nothing)
             c.Send("VAN4>APRS:!3330.00S/15115.00E>090/010/A=000100" & vbCr)
             With F.fpPositions.ActiveSheet
-                RunningProgram.WaitUntil(Function() .Cells(r, 1).Text = Format(-33.5))
+                RunningProgram.WaitUntil(Function() .Cells(r, Positions.Lat).Text = Format(-33.5))
                 Assert.Equal(rows, .RowCount)
                 Assert.Equal({"VAN4", "-33.5", "151.25", "100", "10", "90"}, Enumerable.Range(0, 6).Select(Function(i) .Cells(r, i).Text))
             End With
@@ -105,9 +106,9 @@ Public Class TrafficTests
             van1.Send(GenerateMessageLine("VAN1", "APRS", MT.Login, "VAN1", "ISERV", "1234", "ISERV0000000201") & vbCr)
             van1.WaitFor("#MSG,APRS>006BBA:UI 006BBA  ISERV   ISERV0000000201ACK")
             van1.WaitFor("#MSG,ISERV>006BBA:UIzISERV   006BBA  0000000000000003Fred")
-            Dim r As Integer = Row(User, "VAN1")
-            Assert.Equal("Fred", Cell(r, 8))
-            Assert.Equal("7", Cell(r, 9))
+            Dim r As Integer = Row(Connections.User, "VAN1")
+            Assert.Equal("Fred", Cell(r, Connections.Driver))
+            Assert.Equal("7", Cell(r, Connections.DriverID))
             Assert.Equal("7", F.dgdVehicles.ActiveSheet.Cells(RunningProgram.FindRow(F.dgdVehicles, 2, "VAN1"), 4).Text)
             Dim authorized = P.QueueRows().Single(Function(q) q(1) = "ISERV" And q(2) = "VAN1" And q(4) = "000000000000000")
             Assert.Equal("30", authorized(8))
@@ -152,10 +153,10 @@ Public Class TrafficTests
     <Fact> Public Sub AckRowsLeaveAfterOneSendOthersStayAndDeleteRemovesARow()
         Using dispatch As New LineClient(5001)
             dispatch.Send("VAN5>APRS:>here" & vbCr)
-            RunningProgram.WaitUntil(Function() Row(User, "VAN5") >= 0)
+            RunningProgram.WaitUntil(Function() Row(Connections.User, "VAN5") >= 0)
             P.UIDo(Sub()
-                       P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "once", CStr(0)), "", 0, "ACK", 5, 0)
-                       P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "until acked", CStr(0)), "", 0, "", 60, 0)
+                       P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "once", "0"), "", 0, "ACK", 5, 0)
+                       P.Queue.AddToOutgoing("VAN5", "ISERV", GenerateMessageLine("ISERV", "VAN5", MT.P2PMessage, "ISERV", "VAN5", "until acked", "0"), "", 0, "", 60, 0)
                    End Sub)
             dispatch.WaitFor("once" & vbCrLf)
             dispatch.WaitFor("until acked")
@@ -163,7 +164,7 @@ Public Class TrafficTests
             Dim rows = P.QueueRows()
             Dim kept As Integer = rows.FindIndex(Function(q) q(3).EndsWith("until acked")) + 1
             Assert.True(CDate(rows(kept - 1)(7)) > Now.AddSeconds(50))
-            P.Run("fpOutgoingMessageQueue_ClickEvent", Nothing, New AxFPSpread._DSpreadEvents_ClickEvent(9, kept))
+            P.Run("fpOutgoingMessageQueue_ClickEvent", Nothing, New AxFPSpread._DSpreadEvents_ClickEvent(frmMain.MessageQueue_Cancel, kept))
             Assert.Equal(rows.Count - 1, P.QueueRows().Count)
             Assert.DoesNotContain(P.QueueRows(), Function(q) q(3).EndsWith("until acked"))
         End Using
@@ -182,7 +183,7 @@ Public Class TrafficTests
                 c.Send("GET /?un=VAN5&cds=$GPRMC,101500.000,A,3400.000,S,15100.000,E,5.0,45.0,161226,, HTTP/1.0" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf)
                 c.WaitFor("<html>GPSOK</html>")
             End Using
-            RunningProgram.WaitUntil(Function() F.fpPositions.ActiveSheet.Cells(RunningProgram.FindRow(F.fpPositions, 0, "VAN5"), 1).Text = "-34")
+            RunningProgram.WaitUntil(Function() F.fpPositions.ActiveSheet.Cells(RunningProgram.FindRow(F.fpPositions, Positions.Callsign, "VAN5"), Positions.Lat).Text = "-34")
             Using c As New LineClient(80)
                 c.Send("GET /?un=VAN5 HTTP/1.0" & vbCrLf & vbCrLf)
                 c.WaitFor("<html>GPSERROR:</html>")
